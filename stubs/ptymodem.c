@@ -1,0 +1,23 @@
+/* Stand-in for the modem lines of a real serial port: an LD_PRELOAD shim that lets Mono's SerialPort
+   open a pty, whose ioctls for the modem lines fail with ENOTTY. Those calls succeed with no lines set. */
+#define _GNU_SOURCE
+#include <dlfcn.h>
+#include <errno.h>
+#include <stdarg.h>
+#include <sys/ioctl.h>
+
+int ioctl(int fd, unsigned long req, ...)
+{
+    static int (*real)(int, unsigned long, void *);
+    va_list ap;
+    va_start(ap, req);
+    void *arg = va_arg(ap, void *);
+    va_end(ap);
+    if (!real) real = (int (*)(int, unsigned long, void *))dlsym(RTLD_NEXT, "ioctl");
+    int r = real(fd, req, arg);
+    if (r < 0 && errno == ENOTTY && (req == TIOCMGET || req == TIOCMSET || req == TIOCMBIS || req == TIOCMBIC)) {
+        if (req == TIOCMGET) *(int *)arg = 0;
+        return 0;
+    }
+    return r;
+}
