@@ -6,18 +6,18 @@
 Module BoardGobal
 
     Public Const BUFF_SIZE = CByte(16)
-    Public Const HEAD0 = CByte((0))
-    Public Const HEAD1 = CByte((90))
-    Public Const DEVICE_CLASS = CByte((97))
+    Public Const HEAD0 = CByte(0)
+    Public Const HEAD1 = CByte(90)
+    Public Const DEVICE_CLASS = CByte(97)
 
-    Public Const RELAY_GROUP_ON = CByte((1))
-    Public Const RELAY_GROUP_OFF = CByte((2))
-    Public Const RELAY_DATA_OUT = CByte((3))
-    Public Const RELAY_PULSE_COUNT = CByte((4))
+    Public Const RELAY_GROUP_ON = CByte(1)
+    Public Const RELAY_GROUP_OFF = CByte(2)
+    Public Const RELAY_DATA_OUT = CByte(3)
+    Public Const RELAY_PULSE_COUNT = CByte(4)
     Public Const GET_ADDRESS = CByte(5)
     Public Const SET_ADDRESS = CByte(6)
-    Public Const RELAY_GET_STATUS = CByte((7))
-    Public Const RELAY_GROUP_XOR = CByte((8))
+    Public Const RELAY_GET_STATUS = CByte(7)
+    Public Const RELAY_GROUP_XOR = CByte(8)
 
     ''' <summary>
     ''' Pads to two uppercase hex digits, so 10 gives "0A" and 200 gives "C8".
