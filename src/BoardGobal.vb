@@ -63,7 +63,6 @@ Module BoardGobal
 
     Public Sub SaveProFile(ByVal FileName As String)
         Dim outfile As New IO.StreamWriter(FileName)
-        Dim dl As Long = &H20
 
         'write 整个16 升级板 显示名称到文件
         Dim i As Long
@@ -80,15 +79,15 @@ Module BoardGobal
     End Sub
     Public Sub GetProFile(ByVal FileName As String)
         ' A missing file returns at once, leaving the built-in Y and X default names in place.
-        If IO.File.Exists(FileName) = 0 Then Exit Sub
+        If Not IO.File.Exists(FileName) Then Exit Sub
         Dim infile As New IO.StreamReader(FileName)
         Dim i As Long
         'read 整个16 升级板 显示名称从文件
         For i = 0L To RELAY_COUNT - 1L
-            RelayButtonName(i) = CStr(infile.ReadLine)
+            RelayButtonName(i) = infile.ReadLine
         Next
         For i = 0L To RELAY_COUNT - 1L
-            InputXLabelName(i) = CStr(infile.ReadLine)
+            InputXLabelName(i) = infile.ReadLine
         Next
         infile.Close()
     End Sub
