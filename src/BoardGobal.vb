@@ -86,7 +86,7 @@ Module BoardGobal
         For i = 0L To RELAY_COUNT - 1L
             RelayButtonName(i) = infile.ReadLine
         Next
-        For i = 0L To RELAY_COUNT - 1L
+        For i = 0L To INPUT_X_COUNT - 1L
             InputXLabelName(i) = infile.ReadLine
         Next
         infile.Close()
