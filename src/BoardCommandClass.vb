@@ -23,7 +23,7 @@ Public Class BoardCommandClass
 
     Public Sub SetCheckSum()
         Dim i As Byte
-        Dim sum As Integer = &H0
+        Dim sum As Integer = 0
 
         ' Stops at index 14 so the checksum slot is not added into itself. For example, header
         ' bytes 0, 90 and 97, address 1, code 1 and data 3 sum to 192, which is stored as is,

@@ -49,9 +49,9 @@ Module BoardGobal
     ''' </summary>
     Public Function GetCheckSum(ByVal c() As Byte, ByVal n As Byte) As Byte
         Dim i As Byte
-        Dim sum As Integer = &H0
+        Dim sum As Integer = 0
 
-        For i = &H0 To n - 2
+        For i = 0 To n - 2
             sum += c(i)
         Next i
 
